@@ -85,7 +85,7 @@ Partial Public Class Application
 
                     ' Prüfen ob CollectionLines mehr als 0 Zeilen enthält
                     If UniversalFileCollection.Count <= 0 Or MeasurementPointFileCollection.Count <= 0 Then
-                        Windows.MessageBox.Show("Please select a file to convert! / Bitte eine Datei zum Konvertieren auswählen!", "no file selected / Keine Datei ausgewählt", MessageBoxButton.OK, MessageBoxImage.Warning)
+                        System.Windows.MessageBox.Show("Please select a file to convert! / Bitte eine Datei zum Konvertieren auswählen!", "no file selected / Keine Datei ausgewählt", MessageBoxButton.OK, MessageBoxImage.Warning)
                         ' Returning here skips the End below, so the main window opens.
                         Exit Sub
                     End If
@@ -240,7 +240,7 @@ Partial Public Class Application
             End If
 
         Catch ex As Exception
-            Windows.MessageBox.Show("Error in Sub Application_Startup", ex.Message, MessageBoxButton.OK, MessageBoxImage.Error)
+            System.Windows.MessageBox.Show("Error in Sub Application_Startup", ex.Message, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 End Class
