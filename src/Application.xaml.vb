@@ -115,13 +115,15 @@ Partial Public Class Application
 
                         Dim RemoveYCoord As String = MeasurementPointFileCollection.Item(i).Line
                         ' Kommentare und t-Zeilen müssen entfernt werden
-                        Dim RowData() As String = Split(RemoveYCoord, Chr(15))
-                        ' The part after the last Chr(15) is never processed and is not written
-                        ' back.
-                        For z As Integer = 0 To RowData.Length - 2
+                        ' A trailing Chr(15) is dropped, so every field up to the last is processed.
+                        Dim RowData() As String = Split(RemoveYCoord.TrimEnd(Chr(15)), Chr(15))
+                        For z As Integer = 0 To RowData.Length - 1
 
                             ' Falls Koordinate ein Komma enthält, muß es aus Kompatibilitätsgründen durch einen Punkt gestetzt werden
                             If RowData(z).Contains(",") Then RowData(z) = Replace(RowData(z), ",", ".")
+
+                            ' A field with a value alone gets an empty remainder.
+                            If Not RowData(z).Contains(Chr(20)) Then RowData(z) &= Chr(20)
 
                             ' Müssen Kommentare weg -> sonst bleibt die Zahl nach dem Kommentar vorne anhängen
                             Dim RowDataCleaned As String = Replace(Expression:=RowData(z), _
@@ -134,9 +136,10 @@ Partial Public Class Application
                             Dim PointY() As String = Split(RowDataCleaned, ",")
 
                             ' Z y-Achse des Mittelpunkts von Meßpunkt abziehen
-                            Dim CalcWork As Double = (PointY(0) - MiddlePointYCollection.Item(z).Line)
-                            ' Always five decimals, using the current culture's decimal separator.
-                            Dim SavedVal As String = CalcWork.ToString("0.00000")
+                            ' Values are read and written with a dot, whatever the current culture.
+                            Dim CalcWork As Double = (Double.Parse(PointY(0), System.Globalization.CultureInfo.InvariantCulture) - Double.Parse(MiddlePointYCollection.Item(z).Line, System.Globalization.CultureInfo.InvariantCulture))
+                            ' Always five decimals.
+                            Dim SavedVal As String = CalcWork.ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture)
 
 
                             ' The field is rebuilt as value, Chr(20), remainder; fields are joined
@@ -228,9 +231,8 @@ Partial Public Class Application
 
                     ' write to file
                     Dim objWriter As System.IO.StreamWriter
-                    ' Without an explicit encoding the writer uses UTF-8 without a byte order
-                    ' mark.
-                    objWriter = New System.IO.StreamWriter(FilePath, False)
+                    ' Written in the system default code page, the one the source was read in.
+                    objWriter = New System.IO.StreamWriter(FilePath, False, System.Text.Encoding.Default)
                     For CSVLine As Integer = 0 To BaseSettingsFileCollection.Count - 1
                         objWriter.WriteLine(BaseSettingsFileCollection.Item(CSVLine).Line)
                     Next

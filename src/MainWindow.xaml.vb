@@ -178,11 +178,12 @@ Class MainWindow
                             For i As Integer = 0 To MyMeasValueLineCollectionOriginal.Count - 1
                                 Dim tmpMeasValueLine As String = Nothing
                                 Dim tmpIstWert As String = MyMeasValueLineCollectionOriginal.Item(i).Line
-                                Dim tmpIstValueArray() As String = Split(tmpIstWert, Chr(15))
-                                For t As Integer = 0 To tmpIstValueArray.Length - 2
+                                Dim tmpIstValueArray() As String = Split(tmpIstWert.TrimEnd(Chr(15)), Chr(15))
+                                For t As Integer = 0 To tmpIstValueArray.Length - 1
                                     If tmpIstValueArray(t).Contains(",") Then
                                         tmpIstValueArray(t) = Replace(tmpIstValueArray(t), ",", ".")
                                     End If
+                                    If Not tmpIstValueArray(t).Contains(Chr(20)) Then tmpIstValueArray(t) &= Chr(20)
 
                                     ' Same as in btn_Convert_Click: exactly the first Chr(20)
                                     ' becomes a comma. Keep both copies of these steps in step.
@@ -192,8 +193,8 @@ Class MainWindow
 
                                     ' Positional pairing with the t-th K2101 nominal, as in
                                     ' btn_Convert_Click.
-                                    Dim tmpError As Double = tmpIstwertArray(0) - MyNominalValueCollection.Item(t).Line
-                                    Dim MyCalculatedError As String = tmpError.ToString("0.00000")
+                                    Dim tmpError As Double = Double.Parse(tmpIstwertArray(0), System.Globalization.CultureInfo.InvariantCulture) - Double.Parse(MyNominalValueCollection.Item(t).Line, System.Globalization.CultureInfo.InvariantCulture)
+                                    Dim MyCalculatedError As String = tmpError.ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture)
 
                                     If String.IsNullOrEmpty(tmpMeasValueLine) Then
                                         tmpMeasValueLine &= MyCalculatedError & Chr(20) & tmpIstwertArray(1)
@@ -253,7 +254,7 @@ Class MainWindow
                             End If
                             Dim myFileStream As New FileStream(SelectedPath, FileMode.Create)
                             myFileStream.Close()
-                            Dim myStreamWriter As New StreamWriter(SelectedPath, False)
+                            Dim myStreamWriter As New StreamWriter(SelectedPath, False, System.Text.Encoding.Default)
                             For Zeile As Integer = 0 To MyDFQLineCollectionNew.Count - 1
                                 myStreamWriter.WriteLine(MyDFQLineCollectionNew.Item(Zeile).Line)
                             Next
@@ -267,9 +268,11 @@ Class MainWindow
             End If
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Fehler bei der Funktion LoadFile", MessageBoxButton.OK, MessageBoxImage.Error)
+            ' Lines read before the failure are dropped, so btn_Convert_Click does not run on them.
+            MyDFQLineCollectionOriginal.Clear()
+            Return False
         End Try
-        ' Reached after success and after a caught exception; only a cancelled dialog or an
-        ' aborted batch returns False.
+        ' Reached after success; a cancelled dialog, an aborted batch or an error returns False.
         Return True
     End Function
 
@@ -290,6 +293,11 @@ Class MainWindow
                 End If
                 Return
             End If
+
+            ' Cleared so a second click after a failed conversion does not append to them again.
+            MyDFQLineCollectionNew.Clear()
+            MyNominalValueCollection.Clear()
+            MyMeasValueLineCollectionNew.Clear()
 
             ' Nominalwerte auslesen
             For i As Integer = 0 To MyDFQLineCollectionOriginal.Count - 1
@@ -312,10 +320,9 @@ Class MainWindow
                 Dim tmpIstWert As String = MyMeasValueLineCollectionOriginal.Item(i).Line
                 ' Chr(15) separates fields within a measured line; inside a field, Chr(20)
                 ' separates the value from the rest, which is copied unchanged.
-                Dim tmpIstValueArray() As String = Split(tmpIstWert, Chr(15))
-                ' The loop stops at Length - 2, so the piece after the last Chr(15) is neither
-                ' converted nor written.
-                For t As Integer = 0 To tmpIstValueArray.Length - 2
+                ' A trailing Chr(15) is dropped, so every field up to the last is converted.
+                Dim tmpIstValueArray() As String = Split(tmpIstWert.TrimEnd(Chr(15)), Chr(15))
+                For t As Integer = 0 To tmpIstValueArray.Length - 1
                     ' Commas become dots before the Chr(20) swap, so the split on "," below finds
                     ' only the inserted separator: "12,5" & Chr(20) & "x" ends up as "12.5" and
                     ' "x".
@@ -323,19 +330,21 @@ Class MainWindow
                         tmpIstValueArray(t) = Replace(tmpIstValueArray(t), ",", ".")
                     End If
 
+                    ' A field with a value alone gets a Chr(20), so its remainder is empty.
+                    If Not tmpIstValueArray(t).Contains(Chr(20)) Then tmpIstValueArray(t) &= Chr(20)
+
                     ' The inner Substring starts at the first Chr(20), and CChar keeps only its
-                    ' first character, so this replaces exactly that one Chr(20) with a comma. A
-                    ' field without Chr(20) makes IndexOf return -1, Substring throws, and the
-                    ' catch reports it.
+                    ' first character, so this replaces exactly that one Chr(20) with a comma.
                     Dim tmpWert As String = Replace(tmpIstValueArray(t), CChar(tmpIstValueArray(t).Substring(tmpIstValueArray(t).IndexOf(Chr(20)))), ",", 1, 1)
 
                     Dim tmpIstwertArray() As String = Split(tmpWert, ",")
 
                     ' Field t is paired by position with the t-th K2101 nominal, so the header
                     ' must list nominals in field order. Fewer nominals than fields makes Item(t)
-                    ' throw. Measured 10.02 minus nominal 10.00 gives "0.02000".
-                    Dim tmpError As Double = tmpIstwertArray(0) - MyNominalValueCollection.Item(t).Line
-                    Dim MyCalculatedError As String = tmpError.ToString("0.00000")
+                    ' throw. Measured 10.02 minus nominal 10.00 gives "0.02000", with a dot in
+                    ' any culture.
+                    Dim tmpError As Double = Double.Parse(tmpIstwertArray(0), System.Globalization.CultureInfo.InvariantCulture) - Double.Parse(MyNominalValueCollection.Item(t).Line, System.Globalization.CultureInfo.InvariantCulture)
+                    Dim MyCalculatedError As String = tmpError.ToString("0.00000", System.Globalization.CultureInfo.InvariantCulture)
 
                     If String.IsNullOrEmpty(tmpMeasValueLine) Then
                         tmpMeasValueLine &= MyCalculatedError & Chr(20) & tmpIstwertArray(1)
@@ -396,14 +405,13 @@ Class MainWindow
             End If
             Dim myFileStream As New FileStream(SelectedPath, FileMode.Create)
             myFileStream.Close()
-            Dim myStreamWriter As New StreamWriter(SelectedPath, False)
+            Dim myStreamWriter As New StreamWriter(SelectedPath, False, System.Text.Encoding.Default)
             For Zeile As Integer = 0 To MyDFQLineCollectionNew.Count - 1
                 myStreamWriter.WriteLine(MyDFQLineCollectionNew.Item(Zeile).Line)
             Next
             myStreamWriter.Close()
 
-            ' The window closes after one conversion, so a second click never runs on the same
-            ' collections.
+            ' The window closes after a successful conversion.
             Me.Close()
 
         Catch ex As Exception
