@@ -127,7 +127,7 @@ Partial Public Class Application
 
                             ' Müssen Kommentare weg -> sonst bleibt die Zahl nach dem Kommentar vorne anhängen
                             Dim RowDataCleaned As String = Replace(Expression:=RowData(z), _
-                                                                   Find:=CChar(RowData(z).Substring(RowData(z).IndexOf(Chr(20)))), _
+                                                                   Find:=Chr(20), _
                                                                    Replacement:=",", _
                                                                    Start:=1, _
                                                                    Count:=1)

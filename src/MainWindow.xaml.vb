@@ -66,7 +66,6 @@ Class MainWindow
             mydlg.CheckPathExists = True
             ' ShowDialog returns a nullable Boolean; cancel gives False and nothing is loaded.
             Dim result? As Boolean = mydlg.ShowDialog()
-            Dim MyTmpString As String = Nothing
             If result = True Then
                 If mydlg.FileNames.Count() = 1 Then
                     ' Cleared so a new load does not mix with lines of the previous file.
@@ -187,7 +186,7 @@ Class MainWindow
 
                                     ' Same as in btn_Convert_Click: exactly the first Chr(20)
                                     ' becomes a comma. Keep both copies of these steps in step.
-                                    Dim tmpWert As String = Replace(tmpIstValueArray(t), CChar(tmpIstValueArray(t).Substring(tmpIstValueArray(t).IndexOf(Chr(20)))), ",", 1, 1)
+                                    Dim tmpWert As String = Replace(tmpIstValueArray(t), Chr(20), ",", 1, 1)
 
                                     Dim tmpIstwertArray() As String = Split(tmpWert, ",")
 
@@ -333,9 +332,8 @@ Class MainWindow
                     ' A field with a value alone gets a Chr(20), so its remainder is empty.
                     If Not tmpIstValueArray(t).Contains(Chr(20)) Then tmpIstValueArray(t) &= Chr(20)
 
-                    ' The inner Substring starts at the first Chr(20), and CChar keeps only its
-                    ' first character, so this replaces exactly that one Chr(20) with a comma.
-                    Dim tmpWert As String = Replace(tmpIstValueArray(t), CChar(tmpIstValueArray(t).Substring(tmpIstValueArray(t).IndexOf(Chr(20)))), ",", 1, 1)
+                    ' Exactly the first Chr(20) becomes a comma.
+                    Dim tmpWert As String = Replace(tmpIstValueArray(t), Chr(20), ",", 1, 1)
 
                     Dim tmpIstwertArray() As String = Split(tmpWert, ",")
 
