@@ -51,21 +51,21 @@ Partial Public Class Application
                     ' encoding.
                     Dim DF As System.IO.StreamReader = New System.IO.StreamReader(OriginFile, System.Text.Encoding.Default, True)
                     While DF.Peek >= 0
-                        Dim Step1 As New ClassDFQ
+                        Dim FileLine As New ClassDFQ
 
                         Dim CurrentRow As String = DF.ReadLine
 
                         ' Prüfe ob leere Zeile enthalten ist
                         If CurrentRow.Length > 1 Then
-                            Step1.Line = CurrentRow
+                            FileLine.Line = CurrentRow
 
                             ' Alle Zeilen in UniversalFileCollection speichern
-                            UniversalFileCollection.Add(Step1)
+                            UniversalFileCollection.Add(FileLine)
 
                             ' Prüfe ob Zeile einen K Befehl enthält
-                            If Not Step1.Line.Contains("K") Then
+                            If Not FileLine.Line.Contains("K") Then
                                 ' Alle Meßpunktzeilen in MeasurementPointCollection speichern
-                                MeasurementPointFileCollection.Add(Step1)
+                                MeasurementPointFileCollection.Add(FileLine)
                             End If
                         End If
                     End While
@@ -94,17 +94,17 @@ Partial Public Class Application
                     ' ##################################
                     ' Zeilen mit K2101 holen und speichern
                     For s As Integer = 0 To UniversalFileCollection.Count - 1
-                        Dim MiddlePointZ As New ClassDFQ
+                        Dim MiddlePointY As New ClassDFQ
 
                         If UniversalFileCollection.Item(s).Line.Contains("K2101") Then
                             Dim MidPoints() As String = Split(UniversalFileCollection.Item(s).Line, " ")
                             ' Decimal commas become dots so both operands of the subtraction use
                             ' the same separator.
                             If MidPoints(1).Contains(",") Then MidPoints(1) = Replace(MidPoints(1), ",", ".")
-                            MiddlePointZ.Line = MidPoints(1)
+                            MiddlePointY.Line = MidPoints(1)
 
                             ' Alle Zeilen in MiddlePointYCollection speichern
-                            MiddlePointYCollection.Add(MiddlePointZ)
+                            MiddlePointYCollection.Add(MiddlePointY)
                         End If
                     Next
 
@@ -167,7 +167,7 @@ Partial Public Class Application
                     ' ##################################
                     ' ##################################
                     For j As Integer = 0 To UniversalFileCollection.Count - 1
-                        Dim Step3 As New ClassDFQ
+                        Dim BaseSettingsLine As New ClassDFQ
 
                         ' Prüfe ob Zeile einen K-Befehl enthält und speichere sie additiv
                         If UniversalFileCollection.Item(j).Line.Contains("K") Then
@@ -177,8 +177,8 @@ Partial Public Class Application
                                 Dim CircleTemp() As String = Split(UniversalFileCollection.Item(j).Line, " ")
                                 ' The circle centre value becomes 0.00 because the measurement
                                 ' values are already offset by it.
-                                Step3.Line = CircleTemp(0) & " " & "0.00"
-                                BaseSettingsFileCollection.Add(Step3)
+                                BaseSettingsLine.Line = CircleTemp(0) & " " & "0.00"
+                                BaseSettingsFileCollection.Add(BaseSettingsLine)
 
                             ElseIf UniversalFileCollection.Item(j).Line.Contains("K2110") Then
 
@@ -188,8 +188,8 @@ Partial Public Class Application
                                 Dim EllipseTempOver() As String = Split(UniversalFileCollection.Item(j + 2).Line, " ")
 
                                 ' Zeilen möglichkeit a)
-                                Step3.Line = EllipseTemp(0) & " " & EllipseTempOver(1)
-                                BaseSettingsFileCollection.Add(Step3)
+                                BaseSettingsLine.Line = EllipseTemp(0) & " " & EllipseTempOver(1)
+                                BaseSettingsFileCollection.Add(BaseSettingsLine)
 
                             ElseIf UniversalFileCollection.Item(j).Line.Contains("K2111") Then
 
@@ -197,13 +197,13 @@ Partial Public Class Application
                                 Dim EllipseTempOver() As String = Split(UniversalFileCollection.Item(j + 2).Line, " ")
 
                                 ' Zeilen möglichkeit b)
-                                Step3.Line = EllipseTemp(0) & " " & EllipseTempOver(1)
-                                BaseSettingsFileCollection.Add(Step3)
+                                BaseSettingsLine.Line = EllipseTemp(0) & " " & EllipseTempOver(1)
+                                BaseSettingsFileCollection.Add(BaseSettingsLine)
 
                             Else
                                 ' andere BaseSettings speichern
-                                Step3.Line = UniversalFileCollection.Item(j).Line
-                                BaseSettingsFileCollection.Add(Step3)
+                                BaseSettingsLine.Line = UniversalFileCollection.Item(j).Line
+                                BaseSettingsFileCollection.Add(BaseSettingsLine)
                             End If
                         Else
                             Exit For
@@ -213,9 +213,9 @@ Partial Public Class Application
 
                     ' Bearbeitete MeasurementPoint-Zeilen additiv speichern
                     For k As Integer = 0 To MeasurementPointCollectionEdited.Count - 1
-                        Dim Step4 As New ClassDFQ
-                        Step4.Line = MeasurementPointCollectionEdited.Item(k).Line
-                        BaseSettingsFileCollection.Add(Step4)
+                        Dim EditedLine As New ClassDFQ
+                        EditedLine.Line = MeasurementPointCollectionEdited.Item(k).Line
+                        BaseSettingsFileCollection.Add(EditedLine)
                     Next
 
 
